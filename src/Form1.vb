@@ -40,7 +40,7 @@ Public Class Form1
 
         If (sInstallPath.EndsWith("\") <> True) Then
             sInstallPath = sInstallPath + "\"
-            sCommonPath = sInstallPath + "\"
+            sCommonPath = sInstallPath
         End If
 
         WriteTrace("Exchange Server command line arg : " + Command())
