@@ -66,7 +66,7 @@ Public Class Form1
 
                 lRet = IsExchange()
 
-                WritePrivateProfileString("IBEXCHINFO", Trim("EXCHANGE"), lRet, sInstallPath + "ExchTreeInfo.ini")
+                WritePrivateProfileString("IBEXCHINFO", "EXCHANGE", lRet, sInstallPath + "ExchTreeInfo.ini")
 
                 Sleep(1000)
                 Exchtreeinfo("2")
