@@ -83,7 +83,7 @@ Public Class Form1
             sSessionFileName = Trf_ReadProfile(sInstallPath + "IBCOMMON\IBDetails.ini", "ElmeRa", "SessionFile")
 
             If (Trim(sSessionFileName) = "") Then
-                sSessionFileName = sInstallPath + "IBCOMMON\IBWServiceLog" + ".txt"
+                sSessionFileName = sInstallPath + "IBCOMMON\IBWServiceLog.txt"
             End If
 
             If (Command.Trim.Substring(0, 1) = "1") Then
@@ -94,7 +94,7 @@ Public Class Form1
                 WriteTrace("Session file name from Exchange Backup External process " + sSessionFileName)
 
                 If (Trim(sSessionFileName) = "") Then
-                    sSessionFileName = sInstallPath + "IBCOMMON\IBWServiceLog" + ".txt"
+                    sSessionFileName = sInstallPath + "IBCOMMON\IBWServiceLog.txt"
                 End If
 
                 bRet = AssignExchangeBackupset()
